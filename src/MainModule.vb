@@ -20,7 +20,7 @@ Module MainModule
     Dim strTemplateDBFile As String
     Dim strDestinationDBFilePath As String
     Dim strTemporaryPath As String
-    Dim strLogFile As String
+    Friend strLogFile As String
 
     ''' <summary>
     ''' Tables to fill, shared by every profile in the run.

@@ -1,0 +1,40 @@
+-- Schema of the empty offline database that every profile file starts from. In each table the
+-- first column is the mobile side's own key; the others take the columns of the procedure that
+-- fills the table, by name.
+CREATE TABLE tbl_ActionTypes (_id INTEGER PRIMARY KEY AUTOINCREMENT, code TEXT, name TEXT);
+CREATE TABLE tbl_Banks (_id INTEGER PRIMARY KEY AUTOINCREMENT, code TEXT, name TEXT);
+CREATE TABLE tbl_Client (_id INTEGER PRIMARY KEY AUTOINCREMENT, code TEXT, name TEXT, address TEXT, balance REAL, creditLimit REAL);
+CREATE TABLE tbl_ContactNames (_id INTEGER PRIMARY KEY AUTOINCREMENT, clientCode TEXT, contactName TEXT);
+CREATE TABLE tbl_Currencies (_id INTEGER PRIMARY KEY AUTOINCREMENT, code TEXT, name TEXT, rate REAL);
+CREATE TABLE tbl_ExcludeCustomersItems (_id INTEGER PRIMARY KEY AUTOINCREMENT, clientCode TEXT, itemCode TEXT);
+CREATE TABLE tbl_InvoiceRate (_id INTEGER PRIMARY KEY AUTOINCREMENT, currencyCode TEXT, rate REAL, rateDate TEXT);
+CREATE TABLE tbl_InvoiceType (_id INTEGER PRIMARY KEY AUTOINCREMENT, code TEXT, name TEXT);
+CREATE TABLE tbl_ItemC (_id INTEGER PRIMARY KEY AUTOINCREMENT, code TEXT, name TEXT);
+CREATE TABLE tbl_ItemB (_id INTEGER PRIMARY KEY AUTOINCREMENT, code TEXT, name TEXT);
+CREATE TABLE tbl_Items (_id INTEGER PRIMARY KEY AUTOINCREMENT, code TEXT, name TEXT, itemB TEXT, itemC TEXT, price REAL, stockQty REAL);
+CREATE TABLE tbl_ItemsKits (_id INTEGER PRIMARY KEY AUTOINCREMENT, kitCode TEXT, itemCode TEXT, qty REAL);
+CREATE TABLE tbl_Menus (_id INTEGER PRIMARY KEY AUTOINCREMENT, code TEXT, name TEXT);
+CREATE TABLE tbl_Parameters (_id INTEGER PRIMARY KEY AUTOINCREMENT, name TEXT, value TEXT);
+CREATE TABLE tbl_Phones (_id INTEGER PRIMARY KEY AUTOINCREMENT, clientCode TEXT, phone TEXT);
+CREATE TABLE tbl_Pricelist (_id INTEGER PRIMARY KEY AUTOINCREMENT, itemCode TEXT, price REAL);
+CREATE TABLE tbl_PromotionA (_id INTEGER PRIMARY KEY AUTOINCREMENT, code TEXT, itemCode TEXT, discount REAL, fromDate TEXT, toDate TEXT);
+CREATE TABLE tbl_PromotionPriority (_id INTEGER PRIMARY KEY AUTOINCREMENT, code TEXT, priority INTEGER);
+CREATE TABLE tbl_PromotionB (_id INTEGER PRIMARY KEY AUTOINCREMENT, code TEXT, itemCode TEXT, freeQty REAL);
+CREATE TABLE tbl_PromotionByBracketQty (_id INTEGER PRIMARY KEY AUTOINCREMENT, code TEXT, fromQty REAL, toQty REAL, discount REAL);
+CREATE TABLE tbl_Reason (_id INTEGER PRIMARY KEY AUTOINCREMENT, code TEXT, name TEXT);
+CREATE TABLE tbl_ReceiptInvoices (_id INTEGER PRIMARY KEY AUTOINCREMENT, invoiceNo TEXT, clientCode TEXT, invoiceDate TEXT, amount REAL, balance REAL);
+CREATE TABLE tbl_ReceiptMOP (_id INTEGER PRIMARY KEY AUTOINCREMENT, code TEXT, name TEXT);
+CREATE TABLE tbl_SalesmanWarehouse (_id INTEGER PRIMARY KEY AUTOINCREMENT, code TEXT, name TEXT);
+CREATE TABLE tbl_RetailInvMOP (_id INTEGER PRIMARY KEY AUTOINCREMENT, code TEXT, name TEXT);
+CREATE TABLE tbl_Sequences (_id INTEGER PRIMARY KEY AUTOINCREMENT, docType TEXT, lastNumber INTEGER);
+CREATE TABLE tbl_MaritalStatus (_id INTEGER PRIMARY KEY AUTOINCREMENT, code TEXT, name TEXT);
+CREATE TABLE tbl_Activity (_id INTEGER PRIMARY KEY AUTOINCREMENT, code TEXT, name TEXT);
+CREATE TABLE tbl_CustomerCategory (_id INTEGER PRIMARY KEY AUTOINCREMENT, code TEXT, name TEXT);
+CREATE TABLE tbl_TaxCategory (_id INTEGER PRIMARY KEY AUTOINCREMENT, code TEXT, name TEXT, rate REAL);
+CREATE TABLE tbl_Country (_id INTEGER PRIMARY KEY AUTOINCREMENT, code TEXT, name TEXT);
+CREATE TABLE tbl_SalesmanRoutes (_id INTEGER PRIMARY KEY AUTOINCREMENT, routeCode TEXT, clientCode TEXT, visitDay INTEGER);
+CREATE TABLE tbl_Reports (_id INTEGER PRIMARY KEY AUTOINCREMENT, code TEXT, name TEXT);
+CREATE TABLE tbl_ClientAddInfo (_id INTEGER PRIMARY KEY AUTOINCREMENT, clientCode TEXT, info TEXT);
+CREATE TABLE tbl_MandatoryCatalogItems (_id INTEGER PRIMARY KEY AUTOINCREMENT, itemCode TEXT, qty REAL);
+CREATE TABLE tbl_DBVersion (_id INTEGER PRIMARY KEY AUTOINCREMENT, updatedOn TEXT);
+INSERT INTO tbl_DBVersion (updatedOn) VALUES (NULL);
