@@ -125,9 +125,7 @@ Public Class SqlServerStandIn
             Dim type = message(pos)
             Dim length = message(pos + 2)
             pos += 3
-            If length = 0 Then
-                parameters(parameterName) = DBNull.Value
-            ElseIf type = &H26 Then
+            If type = &H26 Then
                 parameters(parameterName) = BitConverter.ToInt32(message, pos)
             ElseIf type = &H6F Then ' days since 1900-01-01, then 1/300 seconds
                 parameters(parameterName) = New Date(1900, 1, 1).AddDays(BitConverter.ToInt32(message, pos)).AddMilliseconds(BitConverter.ToUInt32(message, pos + 4) * 10 / 3).ToString("yyyy-MM-dd HH:mm:ss")
