@@ -56,7 +56,7 @@ Public Class SqlServerStandIn
                 Do
                     Dim type As Byte
                     Dim message = ReadMessage(stream, type)
-                    If message Is Nothing Then Exit Do
+                    If message Is Nothing OrElse (Not loggedIn AndAlso (type = 1 OrElse type = 3)) Then Exit Do
                     Dim reply As New BinaryWriter(New MemoryStream)
                     Select Case type
                         Case &H12 ' PRELOGIN: version 15.0.2000, encryption not supported
@@ -72,7 +72,6 @@ Public Class SqlServerStandIn
                         Case Else
                             Continue Do
                     End Select
-                    If type <> &H10 AndAlso type <> &H12 AndAlso Not loggedIn Then Exit Do
                     Send(stream, CType(reply.BaseStream, MemoryStream).ToArray())
                     If type = &H10 AndAlso Not loggedIn Then Exit Do
                 Loop
