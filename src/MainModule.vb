@@ -60,7 +60,7 @@ Module MainModule
             strDatabase = My.Application.CommandLineArgs(1)
             strUserName = My.Application.CommandLineArgs(2)
             strPassword = My.Application.CommandLineArgs(3)
-            If (My.Application.CommandLineArgs.Count > 4) Then
+            If (My.Application.CommandLineArgs.Count > 5) Then
                 strMainProfileId = My.Application.CommandLineArgs(4)
                 strMainCompanySeq = My.Application.CommandLineArgs(5)
             End If
