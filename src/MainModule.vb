@@ -167,7 +167,7 @@ Module MainModule
 
     ''' <summary>
     ''' Builds one profile file: copy the template, fill each table, stamp the date, copy the result
-    ''' to the output folder and delete the working copy.
+    ''' to the output folder and delete the working copy once it is copied.
     ''' </summary>
     Private Function generateProfileDB(ByVal strProfileId As String, ByVal strCompanySeq As String, ByVal strDay As String, ByVal strMonth As String, ByVal strYear As String) As Boolean
         Dim strSqliteDB As String
@@ -200,7 +200,8 @@ Module MainModule
 
         updateDataFileDate(strSqliteConnectionString, strProfileId, strCompanySeq, New Date(strYear, strMonth, strDay))
 
-        copyFile(strTemporaryPath & strSqliteDB, strDestinationDBFilePath & strSqliteDB)
+        ' If the copy fails, the working copy stays in the template's folder.
+        If Not copyFile(strTemporaryPath & strSqliteDB, strDestinationDBFilePath & strSqliteDB) Then Return False
 
         File.Delete(strTemporaryPath & strSqliteDB)
 
