@@ -155,6 +155,7 @@ Module MainModule
             Catch ex As Exception
                 Console.WriteLine(ex.Message)
                 Logging.WriteLog(ex.Message)
+                If Not IsNothing(objConnection) Then objConnection.Close()
             End Try
             Console.WriteLine("Generate Data for " & dsProfiles.Rows.Count & " profile(s).")
             For Each objData In dsProfiles.Rows
@@ -713,6 +714,7 @@ Module MainModule
         Catch ex As Exception
             Console.WriteLine(ex.Message)
             Logging.WriteLog("getData - " & strProcedure & ":" & ex.Message)
+            If Not IsNothing(objConnection) Then objConnection.Close()
             Return Nothing
         End Try
 
