@@ -567,7 +567,8 @@ Module MainModule
 
                     Else
 
-                        sbr.Append(dr(lstOfColumNames(i)))
+                        ' Numbers are written with a decimal point whatever the regional format.
+                        sbr.Append(Convert.ToString(dr(lstOfColumNames(i)), Globalization.CultureInfo.InvariantCulture))
 
                     End If
 

@@ -45,6 +45,12 @@ Public Class JobTests
     Public Sub ValuesLandAsValuesAndTheKeyIsLeftToSQLite()
         Assert.Equal({"1|CU001|O'Brien Market|null|1250.5", "2|CU002|Corner Shop|text|0"},
                      all.Run.Rows("10_1.db", "select _id, code, name, typeof(address), balance from tbl_Client order by _id"))
+        ' A regional format with a decimal comma (Greek) leaves numbers as they are.
+        Dim locale = Environment.GetEnvironmentVariable("LC_ALL")
+        Environment.SetEnvironmentVariable("LC_ALL", "el_GR.UTF-8")
+        Dim greek As New ProgramRun({}, all.Address, "sample_mobile_db", "sa", "secret", "10", "1")
+        Environment.SetEnvironmentVariable("LC_ALL", locale)
+        Assert.Equal({"1250.5", "0"}, greek.Rows("10_1.db", "select balance from tbl_Client order by _id"))
     End Sub
 
     <Fact>
