@@ -234,7 +234,6 @@ Module MainModule
         Dim dtData As DataTable
         Dim objSqliteCommand As SQLiteCommand
         Dim objSqliteConnection As SQLiteConnection
-        Dim tran As SQLiteTransaction
         Dim lstClz As List(Of sqliteTableStructure)
         Dim strSqliteInsertScript As String = ""
 
@@ -411,8 +410,6 @@ Module MainModule
             strInsertValue = ""
             For Each objData In dtData.Rows
                 intCounter = intCounter + 1
-                Dim ArrayImport = objData.ItemArray
-                Dim strInt = String.Join(", ", objData.ItemArray)
                 ' One INSERT statement per source row, reusing the header built once above.
                 strInsertValue = generateInsertScript(item.OfflineTableName, lstClz, objData, False)
                 objSqliteCommand.CommandText = strSqliteInsertScript & strInsertValue
