@@ -136,7 +136,7 @@ Module MainModule
             ' An empty day, month or year falls back to today's value for that part alone.
             generateProfileDB(strMainProfileId, strMainCompanySeq, IIf(strMainDateDay <> "", strMainDateDay, Date.Today.Day), IIf(strMainDateMonth <> "", strMainDateMonth, Date.Today.Month), IIf(strMainDateYear <> "", strMainDateYear, Date.Today.Year))
         Else
-            Dim dsProfiles As New DataTable
+            Dim dtProfiles As New DataTable
             Try
                 Console.WriteLine("Generating Data Offline Profiles Method")
                 objConnection = New SqlClient.SqlConnection(strConnectionString)
@@ -148,7 +148,7 @@ Module MainModule
                 ' Only profiles whose offline flag is 1 are generated; a NULL flag counts as off.
                 objCommand = New SqlClient.SqlCommand("select fk_rg_id, fk_cmp_seq, fk_Aux_id from swm_regprofilesParams where isNull(rgp_SDActivateOffline, 0) = 1", objConnection)
                 objCommand.CommandType = CommandType.Text
-                dsProfiles.Load(objCommand.ExecuteReader)
+                dtProfiles.Load(objCommand.ExecuteReader)
                 objConnection.Close()
                 objCommand = Nothing
                 objConnection = Nothing
@@ -157,8 +157,8 @@ Module MainModule
                 Logging.WriteLog(ex.Message)
                 If Not IsNothing(objConnection) Then objConnection.Close()
             End Try
-            Console.WriteLine("Generate Data for " & dsProfiles.Rows.Count & " profile(s).")
-            For Each objData In dsProfiles.Rows
+            Console.WriteLine("Generate Data for " & dtProfiles.Rows.Count & " profile(s).")
+            For Each objData In dtProfiles.Rows
                 generateProfileDB(objData("fk_rg_id"), objData("fk_cmp_seq"), IIf(strMainDateDay <> "", strMainDateDay, Date.Today.Day), IIf(strMainDateMonth <> "", strMainDateMonth, Date.Today.Month), IIf(strMainDateYear <> "", strMainDateYear, Date.Today.Year))
             Next
         End If
@@ -234,7 +234,7 @@ Module MainModule
         Dim dtData As DataTable
         Dim objSqliteCommand As SQLiteCommand
         Dim objSqliteConnection As SQLiteConnection
-        Dim lstClz As List(Of sqliteTableStructure)
+        Dim lstColumns As List(Of sqliteTableStructure)
         Dim strSqliteInsertScript As String = ""
 
 
@@ -257,10 +257,10 @@ Module MainModule
         Try
 
             '\ Create a new instance to hold the sqlite table structure, empty table
-            lstClz = New List(Of sqliteTableStructure)()
+            lstColumns = New List(Of sqliteTableStructure)()
 
             '\ Define the .NET class structure to hold the Sqlite table structure from sqlite_master
-            lstClz = getTableStructure(item.OfflineTableName)
+            lstColumns = getTableStructure(item.OfflineTableName)
 
             '\ Assign the connection string to the Sqlite connection
             objSqliteConnection.ConnectionString = strSqliteConnectionString
@@ -276,11 +276,11 @@ Module MainModule
             strSqliteInsertScript = ""
 
             '\ Generate the script header
-            strSqliteInsertScript = generateInsertScript(item.OfflineTableName, lstClz, Nothing, True)
+            strSqliteInsertScript = generateInsertScript(item.OfflineTableName, lstColumns, Nothing, True)
             ' Up to 5000 rows are joined into one multi-row INSERT statement per batch.
             Dim intMaxRowInserts = 5000
-            Dim lst As New List(Of Object)
-            Dim strprevious As String = ""
+            Dim lstInsertValues As New List(Of Object)
+            Dim strInsertValues As String = ""
             objSqliteCommand.CommandText = "PRAGMA synchronous=ON"
             objSqliteCommand.ExecuteNonQuery()
             objSqliteCommand.CommandText = "PRAGMA count_changes=OFF"
@@ -293,21 +293,21 @@ Module MainModule
             ' The number of batches is the row count divided by the batch size, rounded up: 12,001
             ' rows give Int(2.4002) + 1 = 3 batches, 10,000 rows give exactly 2.
             For i As Integer = 1 To Int(dtData.Rows.Count / intMaxRowInserts) + IIf(dtData.Rows.Count Mod intMaxRowInserts <> 0, 1, 0)
-                strprevious = ""
-                lst.Clear()
+                strInsertValues = ""
+                lstInsertValues.Clear()
                 'get data
                 Dim dt = dtData.Rows.Cast(Of DataRow)().Skip((i - 1) * intMaxRowInserts).Take(intMaxRowInserts).CopyToDataTable()
                 ' Each source row must carry a column named sqlitefield holding its values already
                 ' written as SQL literals, comma separated, in the same order as the header
                 ' columns.
-                lst = (From row In dt.AsEnumerable()
-                          Select "(" & row("sqlitefield") & ")"
-                        ).ToList()
-                strprevious = String.Join(",", lst)
+                lstInsertValues = (From row In dt.AsEnumerable()
+                                      Select "(" & row("sqlitefield") & ")"
+                                    ).ToList()
+                strInsertValues = String.Join(",", lstInsertValues)
 
 
                 Console.WriteLine("Begin (" & i & ") :" & Date.Now())
-                objSqliteCommand.CommandText = strSqliteInsertScript & strprevious
+                objSqliteCommand.CommandText = strSqliteInsertScript & strInsertValues
                 objSqliteCommand.ExecuteNonQuery()
                 Console.WriteLine("End (" & i & ") :" & Date.Now())
 
@@ -351,7 +351,7 @@ Module MainModule
         Dim objSqliteConnection As SQLiteConnection
         Dim objSqliteTransaction As SQLiteTransaction
         Dim intCounter As Int64
-        Dim lstClz As List(Of sqliteTableStructure)
+        Dim lstColumns As List(Of sqliteTableStructure)
         Dim strSqliteInsertScript As String = ""
         Dim strInsertValue As String
 
@@ -380,10 +380,10 @@ Module MainModule
         Try
 
             '\ Create a new instance to hold the sqlite table structure, empty table
-            lstClz = New List(Of sqliteTableStructure)()
+            lstColumns = New List(Of sqliteTableStructure)()
 
             '\ Define the .NET class structure to hold the Sqlite table structure from sqlite_master
-            lstClz = getTableStructure(item.OfflineTableName)
+            lstColumns = getTableStructure(item.OfflineTableName)
 
             '\ Assign the connection string to the Sqlite connection
             objSqliteConnection.ConnectionString = strSqliteConnectionString
@@ -401,7 +401,7 @@ Module MainModule
             strSqliteInsertScript = ""
 
             '\ Generate the script header
-            strSqliteInsertScript = generateInsertScript(item.OfflineTableName, lstClz, Nothing, True)
+            strSqliteInsertScript = generateInsertScript(item.OfflineTableName, lstColumns, Nothing, True)
 
             '\ Create the Sqlite transaction
             objSqliteTransaction = objSqliteConnection.BeginTransaction()
@@ -411,7 +411,7 @@ Module MainModule
             For Each objData In dtData.Rows
                 intCounter = intCounter + 1
                 ' One INSERT statement per source row, reusing the header built once above.
-                strInsertValue = generateInsertScript(item.OfflineTableName, lstClz, objData, False)
+                strInsertValue = generateInsertScript(item.OfflineTableName, lstColumns, objData, False)
                 objSqliteCommand.CommandText = strSqliteInsertScript & strInsertValue
                 objSqliteCommand.ExecuteNonQuery()
             Next
@@ -588,7 +588,7 @@ Module MainModule
     Private Function getTableStructure(ByVal strTableName As String) As List(Of sqliteTableStructure)
         Dim strSqliteConnectionString As String
         Dim strSqliteCommandText As String
-        Dim objDataSet As DataTable
+        Dim dtTableInfo As DataTable
         Try
             Console.WriteLine("Checking Sqlite table structure: " & strTableName & " (" & strTemplateDBFile & ")")
             Logging.WriteLog("Checking Sqlite table structure: " & strTableName & " (" & strTemplateDBFile & ")")
@@ -615,19 +615,19 @@ Module MainModule
             objSqliteCommand.CommandText = strSqliteCommandText
 
             Dim objDa = New SQLiteDataAdapter(objSqliteCommand)
-            objDataSet = New DataTable
-            objDa.Fill(objDataSet)
+            dtTableInfo = New DataTable
+            objDa.Fill(dtTableInfo)
             objDa.Dispose()
 
             objSqliteConnection.Close()
 
-            objDataSet.Rows(0).Delete()
+            dtTableInfo.Rows(0).Delete()
 
-            objDataSet.AcceptChanges()
+            dtTableInfo.AcceptChanges()
 
             '\ Convert the data table into a .NET class object
             Dim lstSqliteClass As New List(Of sqliteTableStructure)
-            lstSqliteClass = ConvertDataTable(Of sqliteTableStructure)(objDataSet)
+            lstSqliteClass = ConvertDataTable(Of sqliteTableStructure)(dtTableInfo)
 
             Return lstSqliteClass
         Catch ex As Exception
@@ -681,11 +681,11 @@ Module MainModule
     Private Function getData(ByVal strProcedure As String, ByVal strProfileId As String, ByVal strCompanySeq As String, ByVal dteDate As Date) As DataTable
         Dim objCommand As SqlCommand
         Dim objConnection As SqlConnection
-        Dim objDataSet As DataTable
+        Dim dtData As DataTable
 
         Try
 
-            objDataSet = New DataTable
+            dtData = New DataTable
             objConnection = New SqlClient.SqlConnection(strConnectionString)
 
             ' Each procedure runs on its own newly opened connection.
@@ -700,14 +700,14 @@ Module MainModule
             objCommand.Parameters.Add("@intCmpSeq", SqlDbType.Int).Value = strCompanySeq
             objCommand.Parameters.Add("@intProfileID", SqlDbType.Int).Value = strProfileId
             objCommand.Parameters.Add("@dteDate", SqlDbType.DateTime).Value = dteDate
-            objDataSet.Load(objCommand.ExecuteReader)
+            dtData.Load(objCommand.ExecuteReader)
             objConnection.Close()
             objCommand = Nothing
             objConnection = Nothing
 
-            Logging.WriteLog("getData - " & strProcedure & ":" & objDataSet.Rows.Count & " rows " & Date.Now)
+            Logging.WriteLog("getData - " & strProcedure & ":" & dtData.Rows.Count & " rows " & Date.Now)
 
-            Return objDataSet
+            Return dtData
 
         Catch ex As Exception
             Console.WriteLine(ex.Message)
